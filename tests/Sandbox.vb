@@ -82,7 +82,10 @@ Friend Class Sandbox
 
     Public Sub Dispose() Implements IDisposable.Dispose
         For Each pid In {servicePid, ManagerPid()}
-            If IsRunning(pid) Then Signal(pid, "KILL")
+            If IsRunning(pid) Then
+                Signal(pid, "KILL")
+                WaitFor(Function() Not IsRunning(pid), 10)
+            End If
         Next
         Directory.Delete(Root, True)
     End Sub
