@@ -63,8 +63,11 @@ Friend Class Sandbox
 
     Public Shared Function IsRunning(ByVal pid As Integer) As Boolean
         ' An ended process that no one has reaped yet keeps its folder but has no command line.
-        Dim commandLine = "/proc/" & pid & "/cmdline"
-        Return pid > 0 AndAlso File.Exists(commandLine) AndAlso File.ReadAllText(commandLine) <> ""
+        Try
+            Return pid > 0 AndAlso File.ReadAllText("/proc/" & pid & "/cmdline") <> ""
+        Catch ex As IOException
+            Return False ' ended and reaped
+        End Try
     End Function
 
     Public Shared Function WaitFor(ByVal condition As Func(Of Boolean), ByVal seconds As Integer) As Boolean
