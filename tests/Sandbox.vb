@@ -13,6 +13,7 @@ Friend Class Sandbox
     Public ReadOnly Manager As String = Path.Combine(Root, "manager")
     Public ReadOnly ManagerPidFile As String = Path.Combine(Jre, "bin", "manager.pid")
     Private ReadOnly LockFile As String = Path.Combine(Root, "service.lock")
+    Private ReadOnly EventLogFolder As String = Path.Combine(Root, "eventlog")
     Private servicePid As Integer
 
     Shared Sub New()
@@ -42,7 +43,7 @@ Friend Class Sandbox
         Dim start As New ProcessStartInfo("mono-service", "-l:" & LockFile & " " & Path.Combine(Output, "WindowsServiceTutorial.exe"))
         start.UseShellExecute = False
         start.EnvironmentVariables("MONO_REGISTRY_PATH") = Environment.GetEnvironmentVariable("MONO_REGISTRY_PATH")
-        start.EnvironmentVariables("MONO_EVENTLOG_TYPE") = "local:" & Path.Combine(Root, "eventlog")
+        start.EnvironmentVariables("MONO_EVENTLOG_TYPE") = "local:" & EventLogFolder
         start.EnvironmentVariables("MONO_IOMAP") = "all"
         Process.Start(start).WaitForExit()
         Assert.True(WaitFor(Function() File.Exists(LockFile) AndAlso File.ReadAllText(LockFile).Trim() <> "", 20), "no lock file")
@@ -52,8 +53,7 @@ Friend Class Sandbox
 
     ''' <summary>True once an event log entry holds the text.</summary>
     Public Function Logged(ByVal text As String) As Boolean
-        Dim folder = Path.Combine(Root, "eventlog")
-        Return Directory.Exists(folder) AndAlso Directory.GetFiles(folder, "*.log", SearchOption.AllDirectories).Any(Function(f) File.ReadAllText(f).Contains(text))
+        Return Directory.Exists(EventLogFolder) AndAlso Directory.GetFiles(EventLogFolder, "*.log", SearchOption.AllDirectories).Any(Function(f) File.ReadAllText(f).Contains(text))
     End Function
 
     ''' <summary>The process id that the manager stand-in recorded, or 0.</summary>
