@@ -133,6 +133,7 @@ Public Class MonService
         vBoolVraiFaux = vProcess.Start()
 
         vBoolResultDemarre = vBoolVraiFaux
+        vProcess.Dispose()
         ' When called from a timer tick this blocks that pool thread for 5 s.
         FairePause(5000)
 
@@ -218,10 +219,11 @@ Public Class MonService
             ' Si on est là c'est qu'on a trouvé tous les chemins
 
             vChaineDemarrageManager1 = vVTPClassesPath & "\bin\java.exe"
-            ' Arguments in order: jar, manager folder, JRE bin folder, PostgreSQL bin folder. With
-            ' manager C:\m, JRE C:\j and PostgreSQL C:\p this gives -jar C:\m\manager.jar C:\m
-            ' C:\j\bin\\ C:\p\bin. VB strings have no escapes, so "\\" stays two characters.
-            vChaineDemarrageManager2 = "-jar " & vVTPManagerPath & "\manager.jar " & vVTPManagerPath & " " & vVTPClassesPath & "\bin\\ " & vVTPPostgrePath
+            ' Arguments in order: jar, manager folder, JRE bin folder, PostgreSQL bin folder, each
+            ' quoted so that a folder may hold spaces. With manager C:\m, JRE C:\j and PostgreSQL C:\p
+            ' this gives -jar "C:\m\manager.jar" "C:\m" "C:\j\bin\\" "C:\p\bin". Before a closing
+            ' quote "\\" is read as one backslash, so java gets C:\j\bin\.
+            vChaineDemarrageManager2 = "-jar """ & vVTPManagerPath & "\manager.jar"" """ & vVTPManagerPath & """ """ & vVTPClassesPath & "\bin\\"" """ & vVTPPostgrePath & """"
 
             ' 4) Démarrage du process dans le thread principal
 
@@ -273,11 +275,14 @@ Public Class MonService
          "SELECT * FROM Win32_Process WHERE CommandLine LIKE '%-jar%' AND CommandLine LIKE '%manager.jar%'")
 
         ' Only existence matters, so the loop stops at the first hit.
-        For Each instance In search.Get()
+        Dim vResultats As ManagementObjectCollection = search.Get()
+        For Each instance In vResultats
             vBoolFrench = True
             Exit For
         Next
 
+        vResultats.Dispose()
+        search.Dispose()
         search = Nothing
         Return vBoolFrench
 
@@ -336,8 +341,8 @@ Public Class MonService
             ' Si on est là c'est qu'on a trouvé tous les chemins
 
             process2.StartInfo.FileName = vVTPClassesPath & "\bin\java.exe"
-            ' Example: manager folder C:\m gives -jar C:\m\stopprocessus.jar.
-            process2.StartInfo.Arguments = "-jar " & vVTPManagerPath & "\stopprocessus.jar"
+            ' Example: manager folder C:\m gives -jar "C:\m\stopprocessus.jar".
+            process2.StartInfo.Arguments = "-jar """ & vVTPManagerPath & "\stopprocessus.jar"""
 
             vChaineDemarrage1 = vChaineDemarrage1 & vbNewLine & vbNewLine & "Commande utilisée : " & process2.StartInfo.FileName & " " & process2.StartInfo.Arguments
 
@@ -446,6 +451,7 @@ Public Class MonService
                 ' **** Lecture de la clé secondaire ** jre-chemin **** 
 
                 vKeyObjet = vCleRegistre.GetValue(vClefSecondaire)
+                vCleRegistre.Close()
 
                 ' **** si elle n'existe pas 00 renvoyer vRetourDecouperCheminAcces avec nothing ****
 
@@ -552,6 +558,7 @@ Public Class MonService
                 ' **** Lecture de la clé secondaire ** postgre-chemin **** 
 
                 vKeyObjet = vCleRegistre.GetValue(vClefSecondaire)
+                vCleRegistre.Close()
 
                 ' **** si elle n'existe pas 00 renvoyer vRetourDecouperCheminAcces avec nothing ****
 
@@ -653,6 +660,7 @@ Public Class MonService
                 ' **** Lecture de la clé secondaire ** vtp-chemin **** 
 
                 vKeyObjet = vCleRegistre.GetValue(vClefSecondaire)
+                vCleRegistre.Close()
 
                 ' **** si elle n'existe pas 00 renvoyer vRetourDecouperCheminAcces avec nothing ****
 
@@ -753,6 +761,7 @@ Public Class MonService
             vTestResult = False
         Else
             vTestResult = True
+            vChemin1.Close()
         End If
 
         Verif64Bits = vTestResult

@@ -9,6 +9,7 @@ Namespace Global.System.Management
     ''' with % as the wildcard, against the command lines of the processes that run now.
     ''' </summary>
     Public Class ManagementObjectSearcher
+        Inherits ComponentModel.Component
 
         Private ReadOnly conditions As New List(Of Regex)
 
@@ -46,7 +47,7 @@ Namespace Global.System.Management
     End Class
 
     Public Class ManagementObjectCollection
-        Implements IEnumerable
+        Implements IEnumerable, IDisposable
 
         Private ReadOnly items As List(Of ManagementObject)
 
@@ -57,6 +58,10 @@ Namespace Global.System.Management
         Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
             Return items.GetEnumerator()
         End Function
+
+        Public Sub Dispose() Implements IDisposable.Dispose
+            items.Clear()
+        End Sub
     End Class
 
     Public Class ManagementObject

@@ -1,16 +1,16 @@
 ''' <summary>
-''' A folder of the test's own holding a JRE (the java.exe stand-in in jre\bin), a PostgreSQL
-''' folder with bin, a manager folder, an event log and the lock file, with the registry of the
-''' whole test run pointed at by MONO_REGISTRY_PATH.
+''' A folder of the test's own holding a JRE (the java.exe stand-in in bin), a PostgreSQL folder
+''' with bin and a manager folder, all three with spaces in their names, an event log and the lock
+''' file, with the registry of the whole test run pointed at by MONO_REGISTRY_PATH.
 ''' </summary>
 Friend Class Sandbox
     Implements IDisposable
 
     Public Shared ReadOnly Output As String = AppDomain.CurrentDomain.BaseDirectory
     Public ReadOnly Root As String = Path.Combine(Path.GetTempPath(), "vtp-" & Guid.NewGuid().ToString("N"))
-    Public ReadOnly Jre As String = Path.Combine(Root, "jre")
-    Public ReadOnly Postgre As String = Path.Combine(Root, "pgsql")
-    Public ReadOnly Manager As String = Path.Combine(Root, "manager")
+    Public ReadOnly Jre As String = Path.Combine(Root, "jre 8")
+    Public ReadOnly Postgre As String = Path.Combine(Root, "pgsql 15")
+    Public ReadOnly Manager As String = Path.Combine(Root, "vtp manager")
     Public ReadOnly ManagerPidFile As String = Path.Combine(Jre, "bin", "manager.pid")
     Private ReadOnly LockFile As String = Path.Combine(Root, "service.lock")
     Private ReadOnly EventLogFolder As String = Path.Combine(Root, "eventlog")

@@ -45,7 +45,7 @@ Public Class ServiceTests
             box.StartService()
 
             Assert.True(Sandbox.WaitFor(Function() box.Logged(Started), 30), "no start entry")
-            Assert.True(box.Logged("Commande utilisée : " & box.Jre & "\bin\java.exe -jar " & box.Manager & "\manager.jar "))
+            Assert.True(box.Logged("Commande utilisée : " & box.Jre & "\bin\java.exe -jar """ & box.Manager & "\manager.jar"" "))
         End Using
     End Sub
 

@@ -7,7 +7,7 @@ Public Class WatchdogTests
             Dim service As New MonService()
             service.vIntervaleRelanceProcess = 2
             service.vChaineDemarrageManager1 = box.Jre & "\bin\java.exe"
-            service.vChaineDemarrageManager2 = "-jar " & box.Manager & "\manager.jar " & box.Manager & " " & box.Jre & "\bin\\ " & box.Postgre & "\bin"
+            service.vChaineDemarrageManager2 = "-jar """ & box.Manager & "\manager.jar"" """ & box.Manager & """ """ & box.Jre & "\bin\\"" """ & box.Postgre & "\bin"""
             Dim onTimedEvent = GetType(MonService).GetMethod("OnTimedEvent", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
 
             ' Missing before the deadline: nothing starts and the deadline stays.
