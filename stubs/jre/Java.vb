@@ -1,7 +1,7 @@
 ' Stand-in for the JRE's java.exe running the maker's manager.jar and stopprocessus.jar, which
 ' are not to be had. "-jar …manager.jar …" keeps running until stopped and records its process id
 ' beside this exe; "-jar …stopprocessus.jar" ends the manager stand-in so recorded. Only the end of
-' the jar's path is read: Mono drops the backslashes that the service puts in it.
+' the jar's path is read: the service joins it to its folder with a backslash, no separator here.
 
 Module Java
 
