@@ -259,14 +259,14 @@ Public Class MonService
 
     Private Function CheckingProcess() As Boolean
 
-        ' If the WMI query throws, vBoolFrench stays False and the process counts as missing.
+        ' If the WMI query throws, vBoolTrouve stays False and the process counts as missing.
         On Error Resume Next
 
         ' Matches any process whose command line contains both "-jar" and "manager.jar", whoever
         ' started it.
         Dim search As Management.ManagementObjectSearcher
         Dim instance As Management.ManagementObject
-        Dim vBoolFrench As Boolean = False
+        Dim vBoolTrouve As Boolean = False
 
         ' On chercher à déterminer si le process manager.jar tourne ou non sur la machine 
         ' automatiquement ce qui exclut le cas d'un démarrage manuel du serveur.
@@ -277,14 +277,14 @@ Public Class MonService
         ' Only existence matters, so the loop stops at the first hit.
         Dim vResultats As ManagementObjectCollection = search.Get()
         For Each instance In vResultats
-            vBoolFrench = True
+            vBoolTrouve = True
             Exit For
         Next
 
         vResultats.Dispose()
         search.Dispose()
         search = Nothing
-        Return vBoolFrench
+        Return vBoolTrouve
 
     End Function
 
