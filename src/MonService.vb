@@ -108,10 +108,9 @@ Public Class MonService
                 vDateHeureProchaineFois = DateAdd(DateInterval.Minute, vIntervaleRelanceProcess, Now)
 
                 ' on relance manager en asynchrone
-                Dim vBoolFaitStartProcess As Boolean
                 ' Whatever Start returns, the deadline has already moved, so the next attempt
                 ' comes one interval later at the earliest.
-                vBoolFaitStartProcess = DemarrageProcessManager()
+                DemarrageProcessManager()
             End If
         End If
     End Sub
@@ -123,16 +122,14 @@ Public Class MonService
         ' Starts java.exe with the two strings built in OnStart, which must be set first, then
         ' waits 5 s on the calling thread. Returns what Process.Start returned.
         Dim vProcess As System.Diagnostics.Process = New System.Diagnostics.Process()
-        Dim vBoolVraiFaux As Boolean
         Dim vBoolResultDemarre As Boolean = False
 
         vProcess.StartInfo.FileName = vChaineDemarrageManager1
         vProcess.StartInfo.Arguments = vChaineDemarrageManager2
         ' True only means java.exe was launched; whether manager.jar stays up is seen by
         ' CheckingProcess on later ticks.
-        vBoolVraiFaux = vProcess.Start()
+        vBoolResultDemarre = vProcess.Start()
 
-        vBoolResultDemarre = vBoolVraiFaux
         vProcess.Dispose()
         ' When called from a timer tick this blocks that pool thread for 5 s.
         FairePause(5000)
@@ -727,8 +724,7 @@ Public Class MonService
     ''' </summary>
     Public Function GetShortFileName(ByVal LongPath As String) As String
         Dim s As New System.Text.StringBuilder(260)
-        Dim l As Integer
-        l = GetShortPathName(LongPath, s, s.Capacity)
+        GetShortPathName(LongPath, s, s.Capacity)
         Return s.ToString
     End Function
 
