@@ -35,7 +35,7 @@ Public Class MonService
       ByVal lpszShortPath As System.Text.StringBuilder, _
       ByVal cchBuffer As Integer) As Integer
 
-    ' Récuperation du chemin 8.3 004 du lancement de l'EXE, permet de poursuivre... 
+    ' Récuperation du chemin 8.3 du lancement de l'EXE, permet de poursuivre... 
 
     Public Sub New()
         MyBase.New()
@@ -48,7 +48,7 @@ Public Class MonService
         If disposing AndAlso components IsNot Nothing Then
             components.Dispose()
         End If
-        MyBase.Dispose(disposing)   ' Libérez WinServBase.
+        MyBase.Dispose(disposing)   ' Libérez ServiceBase.
     End Sub
 
     <MTAThread()> _
@@ -101,7 +101,7 @@ Public Class MonService
             If Now >= vDateHeureProchaineFois Then
                 EventLog.WriteEntry(Me.ServiceName, "Redemarrage vtp-manager : " & vDateHeureProchaineFois, EventLogEntryType.Information, 15)
 
-                ' Avant de faire le démarrage de java par le service, on change de date / de    heure prochaine fois
+                ' Avant de faire le démarrage de java par le service, on change de date / de heure prochaine fois
                 ' Si jamais le traitement durait plus d'une minute (50 secondes), le deuxième thread timer pourrait relancer le module
                 ' de démarrage de process. Ce qui entraînerait un bug indésitable.
 
@@ -151,7 +151,7 @@ Public Class MonService
             ' Must run before the Chargement functions, which choose the registry key from it.
             vIs64BitsOS = Verif64Bits()
 
-            ' **** Ajout de deux lignes pour le rafraichissement des process toutes                 les x minutes **** 
+            ' **** Ajout de deux lignes pour le rafraichissement des process toutes les x minutes **** 
 
             Dim TimerCallback As System.Threading.TimerCallback
             TimerCallback = New System.Threading.TimerCallback(AddressOf OnTimedEvent)
@@ -202,7 +202,7 @@ Public Class MonService
             vChaineDemarrage1 = vChaineDemarrage1 & vbNewLine & " - POSTGRE : " & vVTPPostgrePath
             vChaineDemarrage1 = vChaineDemarrage1 & vbNewLine & " - MANAGER : " & vVTPManagerPath
 
-            ' A - Test si l'un des process n'a pas pu être trouvé, on provoque une erreur et           on quitte le programme
+            ' A - Test si l'un des process n'a pas pu être trouvé, on provoque une erreur et on quitte le programme
 
             If vRequiertArret Then
                 vChaineDemarrage1 = "Impossible de démarrer manager.jar, un ou plusieurs chemins sont manquants ou incorrects." & vbNewLine & vbNewLine & vChaineDemarrage1
@@ -307,7 +307,7 @@ Public Class MonService
             ' PostgreSQL path is not needed for the stop command.
             vIs64BitsOS = Verif64Bits()
 
-            ' 1°) Prendre le chemin du Registre de Windows pour avoir                     l'emplacement du répertoire jre 
+            ' 1°) Prendre le chemin du Registre de Windows pour avoir l'emplacement du répertoire jre 
 
             vVTPClassesPath = ChargementJRE()
 
@@ -315,7 +315,7 @@ Public Class MonService
                 vRequiertArret = True
             End If
 
-            ' 2°) Prendre le chemin du Registre de Windows pour avoir                     l'emplacement du manager.jar 
+            ' 2°) Prendre le chemin du Registre de Windows pour avoir l'emplacement du manager.jar 
 
             vVTPManagerPath = ChargementVTPMANAGER()
 
@@ -326,7 +326,7 @@ Public Class MonService
             vChaineDemarrage1 = " - JRE : " & vVTPClassesPath
             vChaineDemarrage1 = vChaineDemarrage1 & vbNewLine & " - MANAGER : " & vVTPManagerPath
 
-            ' on teste si l'un des process n'a pas pu être trouvé, on provoque une erreur et           on quitte le programme
+            ' on teste si l'un des process n'a pas pu être trouvé, on provoque une erreur et on quitte le programme
 
             If vRequiertArret Then
                 vChaineDemarrage1 = "Impossible  d'arrêter les process, un ou plusieurs chemins sont manquants ou incorrects." & vbNewLine & vbNewLine & vChaineDemarrage1
@@ -450,7 +450,7 @@ Public Class MonService
                 vKeyObjet = vCleRegistre.GetValue(vClefSecondaire)
                 vCleRegistre.Close()
 
-                ' **** si elle n'existe pas 00 renvoyer vRetourDecouperCheminAcces avec nothing ****
+                ' **** si elle n'existe pas, vCheminAcces reste vide ****
 
                 If vKeyObjet = "" Then
                     ' Reached both when the value is missing, because GetValue gives Nothing and
@@ -557,7 +557,7 @@ Public Class MonService
                 vKeyObjet = vCleRegistre.GetValue(vClefSecondaire)
                 vCleRegistre.Close()
 
-                ' **** si elle n'existe pas 00 renvoyer vRetourDecouperCheminAcces avec nothing ****
+                ' **** si elle n'existe pas, vCheminAcces reste vide ****
 
                 If vKeyObjet = "" Then
                     vStringDebugVTP = vStringDebugVTP & vbNewLine & "-> la clé 2 n'existe pas"
@@ -659,7 +659,7 @@ Public Class MonService
                 vKeyObjet = vCleRegistre.GetValue(vClefSecondaire)
                 vCleRegistre.Close()
 
-                ' **** si elle n'existe pas 00 renvoyer vRetourDecouperCheminAcces avec nothing ****
+                ' **** si elle n'existe pas, vCheminAcces reste vide ****
 
                 If vKeyObjet = "" Then
                     vStringDebugVTP = vStringDebugVTP & vbNewLine & "-> la clé 2 n'existe pas"
